@@ -1,0 +1,65 @@
+Imports System.IO
+Imports System.IO.Pipes
+
+Friend Class ByteReadStream
+    Private iostream As Stream
+    Public Cancel As Boolean
+    Public RaiseDataReceived As Boolean
+    Public Sub New(ios As Stream)
+        iostream = ios
+        RaiseDataReceived = False
+        Cancel = False
+    End Sub
+    Public Sub startRead()
+        Dim CountRead As Integer
+        Dim BufferRead(2047) As Byte
+        Dim CTIOStreamClient As NamedPipeClientStream
+        If TypeOf (iostream) Is NamedPipeClientStream Then
+            CTIOStreamClient = CType(iostream, NamedPipeClientStream)
+        End If
+        Dim CTIOStreamServer As NamedPipeServerStream
+        If TypeOf (iostream) Is NamedPipeServerStream Then
+            CTIOStreamServer = CType(iostream, NamedPipeServerStream)
+        End If
+        If Not CTIOStreamClient Is Nothing Then
+            While True
+                If CTIOStreamClient.IsConnected Then
+                    Try
+                        CountRead = iostream.Read(BufferRead, 0, 2048)
+                    Catch ex As Exception
+                        Return
+                    End Try
+                End If
+                If CountRead > 0 Then
+                    If Not Cancel Then
+                        SyncLock (RxdBlock)
+                            Buffer.BlockCopy(BufferRead, 0, InputDataBuffer, index4InputDataBuffer, CountRead)
+                            index4InputDataBuffer += CountRead
+                            If index4InputDataBuffer >= mReceivedBytesThreshold Then
+                                RaiseDataReceived = True
+                            End If
+                        End SyncLock
+                    End If
+                End If
+            End While
+        End If
+        If Not CTIOStreamServer Is Nothing Then
+            While True
+                If CTIOStreamServer.IsConnected Then
+                    CountRead = iostream.Read(BufferRead, 0, 2048)
+                End If
+                If CountRead > 0 Then
+                    If Not Cancel Then
+                        SyncLock (RxdBlock)
+                            Buffer.BlockCopy(BufferRead, 0, InputDataBuffer, index4InputDataBuffer, CountRead)
+                            index4InputDataBuffer += CountRead
+                            If index4InputDataBuffer >= mReceivedBytesThreshold Then
+                                RaiseDataReceived = True
+                            End If
+                        End SyncLock
+                    End If
+                End If
+            End While
+        End If
+    End Sub
+End Class

@@ -1,0 +1,67 @@
+Imports System.IO
+Imports System.IO.Pipes
+
+Friend Class ByteWriteStream
+    Private iostream As Stream
+    Public Cancel As Boolean
+    Private Server As Boolean
+    Private Sent As Boolean
+    Public Sub New(ios As Stream, Server As Boolean)
+        iostream = ios
+        Me.Server = Server
+        Cancel = False
+        Sent = False
+    End Sub
+    Public Sub startWrite()
+        Dim CTIOStreamClient As NamedPipeClientStream
+        If TypeOf (iostream) Is NamedPipeClientStream Then
+            CTIOStreamClient = CType(iostream, NamedPipeClientStream)
+        End If
+        Dim CTIOStreamServer As NamedPipeServerStream
+        If TypeOf (iostream) Is NamedPipeServerStream Then
+            CTIOStreamServer = CType(iostream, NamedPipeServerStream)
+        End If
+        While True
+            If Not Server Then
+                If index4OutputDataBuffer <> 0 Then
+                    SyncLock (TxdBlock)
+                        If index4OutputDataBuffer <> 0 Then
+                            If Not Cancel Then
+                                If CTIOStreamClient.IsConnected Then
+                                    iostream.Write(OutputDataBuffer, 0, index4OutputDataBuffer)
+                                    iostream.Flush()
+                                End If
+                            End If
+                            index4OutputDataBuffer = 0
+                        End If
+                    End SyncLock
+                End If
+            Else
+                If index4OutputDataBuffer <> 0 Then
+                    SyncLock (TxdBlock)
+                        If index4OutputDataBuffer <> 0 Then
+                            If Not Sent Then
+                                If Not Cancel Then
+                                    If CTIOStreamServer.IsConnected Then
+                                        iostream.Write(OutputDataBuffer, 0, index4OutputDataBuffer)
+                                        iostream.Flush()
+                                    End If
+                                End If
+                                Sent = True
+                                CountTransmitting4S += 1
+                            End If
+                            If CountTransmitting4S >= qtyServerThreadConnected Then
+                                CountTransmitting4S = 0
+                                index4OutputDataBuffer = 0
+                                Sent = False
+                            End If
+                        End If
+                    End SyncLock
+                Else
+                    Sent = False
+                End If
+            End If
+        End While
+    End Sub
+
+End Class
