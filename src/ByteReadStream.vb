@@ -29,6 +29,8 @@ Friend Class ByteReadStream
                     Catch ex As Exception
                         Return
                     End Try
+                    ' A read of 0 bytes is the end of the stream: the peer has gone.
+                    If CountRead = 0 Then Return
                 End If
                 If CountRead > 0 Then
                     If Not Cancel Then
@@ -47,6 +49,7 @@ Friend Class ByteReadStream
             While True
                 If CTIOStreamServer.IsConnected Then
                     CountRead = iostream.Read(BufferRead, 0, 2048)
+                    If CountRead = 0 Then Return
                 End If
                 If CountRead > 0 Then
                     If Not Cancel Then

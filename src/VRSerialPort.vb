@@ -152,6 +152,8 @@ Public Class VRSerialPort
         'Open a virtual serial port connection
         ReDim InputDataBuffer(Me.ReadBufferSize - 1)
         ReDim OutputDataBuffer(Me.WriteBufferSize - 1)
+        index4InputDataBuffer = 0
+        index4OutputDataBuffer = 0
         ' The S side starts numThreads listeners, each serving one client connection at a time.
         If mSide = "S" Then
             mISOpen = True
@@ -700,6 +702,8 @@ Read1:
         pipeSecurity.AddAccessRule(New PipeAccessRule(user, PipeAccessRights.FullControl, AccessControlType.Allow))
         user = New SecurityIdentifier(WellKnownSidType.LocalSystemSid, Nothing)
         pipeSecurity.AddAccessRule(New PipeAccessRule(user, PipeAccessRights.FullControl, AccessControlType.Allow))
+        ' Mono on Unix refuses any PipeSecurity: pipes there carry no access rules.
+        If Environment.OSVersion.Platform = PlatformID.Unix Then pipeSecurity = Nothing
 
 Create1:
         'Create new named pipe instances. User must have WRITE access to the named pipe object in order to open the pipe, be not truncate to 8 bytes
@@ -747,8 +751,8 @@ ServerCommu:
             ' raise event if any data has been received from the virtual serial port peer
             If ByteReadStream4Server.RaiseDataReceived Then DataRcvdEventArgs = constructorInfoObj.Invoke(New Object() {SerialData.Eof}) : ByteReadStream4Server.RaiseDataReceived = False : RaiseEvent DataReceived(Me, DataRcvdEventArgs)
 
-            ' Losing either pipe ends this session.
-            rtnValue = pipeTxd.IsConnected AndAlso pipeRxd.IsConnected  'reutrn false if they are disconnected by client.
+            ' Losing either pipe, or the reader reaching the end of its stream, ends this session.
+            rtnValue = pipeTxd.IsConnected AndAlso pipeRxd.IsConnected AndAlso readThread.IsAlive  'reutrn false if they are disconnected by client.
             If Not rtnValue Then
                 Interlocked.Decrement(qtyServerThreadConnected)
                 Try
@@ -853,7 +857,7 @@ ServerCommu:
             End If
             If ByteReadStream4Client.RaiseDataReceived Then DataRcvdEventArgs = constructorInfoObj.Invoke(New Object() {SerialData.Eof}) : ByteReadStream4Client.RaiseDataReceived = False : RaiseEvent DataReceived(Me, DataRcvdEventArgs)
 
-            rtnValue = pipeClientTxd.IsConnected AndAlso pipeClientRxd.IsConnected  'reutrn false if they are disconnected by server.
+            rtnValue = pipeClientTxd.IsConnected AndAlso pipeClientRxd.IsConnected AndAlso readThread.IsAlive  'reutrn false if they are disconnected by server.
             If Not rtnValue Then
                 Try
                     readThread.Abort()
