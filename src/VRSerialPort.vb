@@ -260,6 +260,36 @@ Public Class VRSerialPort
         End Set
     End Property
 
+    <Description("The host name of the S side's machine; blank means this machine")> _
+    Property ServerHostName As String
+        Get
+            Return mServerHostName
+        End Get
+        Set(value As String)
+            mServerHostName = value
+        End Set
+    End Property
+
+    <Description("Find the S side's machine by ServerIPAddress instead of ServerHostName")> _
+    Property ServerUseIPAddress As Boolean
+        Get
+            Return mServerUseIPAddress
+        End Get
+        Set(value As Boolean)
+            mServerUseIPAddress = value
+        End Set
+    End Property
+
+    <Description("The IP address of the S side's machine, used when ServerUseIPAddress is True")> _
+    Property ServerIPAddress As String
+        Get
+            Return mServerIPAddress
+        End Get
+        Set(value As String)
+            mServerIPAddress = value
+        End Set
+    End Property
+
     <Description("Get a value indicating the open or closed status of the Virtual Serial port")> _
     ReadOnly Property IsOpen As Boolean
         Get

@@ -217,4 +217,14 @@ Public Class VRSerialPortTests
             server.Open()
         Next
     End Sub
+
+    <Fact>
+    Public Sub ACSideFindsItsSSideByThisMachinesName()
+        Dim server = Peer("S", "VCOM111")
+        Dim client As New VRSerialPort With {.Side = "C", .PortName = "VCOM111", .ServerHostName = Environment.MachineName}
+        client.Open()
+        client.WriteLine("named")
+        WaitFor(Function() server.BytesToRead = 7)
+        Assert.Equal("named", server.ReadLine())
+    End Sub
 End Class
