@@ -714,9 +714,9 @@ Read1:
         Dim pipeTxd, pipeRxd As NamedPipeServerStream
         'Create new security for the pipe that will allow it to be connected to by a process running as a non-privileged administrator.
         Dim pipeSecurity As PipeSecurity = New System.IO.Pipes.PipeSecurity()
-        ' Built-in Users may read, write and create further instances of the pipe.
+        ' Built-in Users may read and write the pipe, but not create instances of it that clients could reach.
         Dim user As SecurityIdentifier = New SecurityIdentifier(WellKnownSidType.BuiltinUsersSid, Nothing)
-        Dim pipeRightsUsers As PipeAccessRights = PipeAccessRights.ReadWrite Or PipeAccessRights.CreateNewInstance Or PipeAccessRights.ReadPermissions
+        Dim pipeRightsUsers As PipeAccessRights = PipeAccessRights.ReadWrite Or PipeAccessRights.ReadPermissions
         Dim ByteReadStream4Server As ByteReadStream
         Dim ByteWriteStream4Server As ByteWriteStream
         Dim readThread As Threading.Thread
@@ -726,9 +726,9 @@ Read1:
 
         pipeSecurity.AddAccessRule(New PipeAccessRule(user, pipeRightsUsers, AccessControlType.Allow))
 
-        'Allow connected server to represent the client's credentials instead of having the server impersonate the client
-        user = New SecurityIdentifier(WellKnownSidType.CreatorOwnerSid, Nothing)
-        ' Creator Owner and Local System get full control.
+        'The running user creates the further instances for the other server threads. Mono on Unix has no user SID and no PipeSecurity.
+        If Environment.OSVersion.Platform <> PlatformID.Unix Then user = WindowsIdentity.GetCurrent().User
+        ' The running user and Local System get full control.
         pipeSecurity.AddAccessRule(New PipeAccessRule(user, PipeAccessRights.FullControl, AccessControlType.Allow))
         user = New SecurityIdentifier(WellKnownSidType.LocalSystemSid, Nothing)
         pipeSecurity.AddAccessRule(New PipeAccessRule(user, PipeAccessRights.FullControl, AccessControlType.Allow))
