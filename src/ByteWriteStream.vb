@@ -6,6 +6,7 @@ Friend Class ByteWriteStream
     Public Cancel As Boolean
     Private Server As Boolean
     Private Sent As Boolean
+    Private SentRound As Integer
     Public Sub New(ios As Stream, Server As Boolean)
         iostream = ios
         Me.Server = Server
@@ -40,7 +41,7 @@ Friend Class ByteWriteStream
                 If index4OutputDataBuffer <> 0 Then
                     SyncLock (TxdBlock)
                         If index4OutputDataBuffer <> 0 Then
-                            If Not Sent Then
+                            If Not Sent OrElse SentRound <> RoundTransmitting4S Then
                                 If Not Cancel Then
                                     If CTIOStreamServer.IsConnected Then
                                         iostream.Write(OutputDataBuffer, 0, index4OutputDataBuffer)
@@ -48,12 +49,14 @@ Friend Class ByteWriteStream
                                     End If
                                 End If
                                 Sent = True
+                                SentRound = RoundTransmitting4S
                                 CountTransmitting4S += 1
                             End If
                             If CountTransmitting4S >= qtyServerThreadConnected Then
                                 CountTransmitting4S = 0
                                 index4OutputDataBuffer = 0
                                 Sent = False
+                                RoundTransmitting4S += 1
                             End If
                         End If
                     End SyncLock

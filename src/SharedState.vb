@@ -16,6 +16,8 @@ Friend Module SharedState
     Friend mReceivedBytesThreshold As Integer = 1
     ' How many S side writer threads have sent the current output.
     Friend CountTransmitting4S As Integer
+    ' Counts the outputs that every S side writer thread has sent, so each thread knows a new one.
+    Friend RoundTransmitting4S As Integer
     ' Connected client pairs, changed through Interlocked.
     Friend qtyServerThreadConnected As Integer
 End Module

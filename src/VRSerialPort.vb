@@ -200,8 +200,10 @@ Public Class VRSerialPort
         mISOpen = False
         index4InputDataBuffer = 0
         index4OutputDataBuffer = 0
-        ' Reset so that the next S side Write does not wait on a count left from before Close.
+        ' Reset so that the next S side Write does not wait on a count left from before Close, and
+        ' no writer thread takes the next output for one it has sent.
         CountTransmitting4S = 0
+        RoundTransmitting4S += 1
     End Sub
 
     <Description("Virtual serial port is S side (Server) or C side (Client), please enter S or C")> _
@@ -322,6 +324,9 @@ Public Class VRSerialPort
     <Description("Discards data from the serial driver's transmit buffer")> _
     Sub DiscardOutBuffer()
         index4OutputDataBuffer = 0
+        ' As in Close.
+        CountTransmitting4S = 0
+        RoundTransmitting4S += 1
     End Sub
 
     <Description("Reads a number of bytes from the virtual serial port input buffer and writes those bytes into a byte array at the spcified offset")> _
@@ -628,6 +633,9 @@ Read1:
             ' With no client connected, the S side fails at once with TimeoutException, whatever
             ' WriteTimeout is.
             If qtyServerThreadConnected <= 0 Then Throw errWrite
+            ' Output is added only while no writer thread has sent the current output: a thread that
+            ' has sent it would miss what is added.
+Wait4S:
             If i = SerialPort.InfiniteTimeout Then
                 ' On the S side this wait for CountTransmitting4S to reach zero has no time limit,
                 ' even when WriteTimeout is finite.
@@ -636,6 +644,7 @@ Read1:
                 Do Until WriteBufferSize - index4OutputDataBuffer >= count
                 Loop
                 SyncLock TxdBlock
+                    If CountTransmitting4S > 0 Then GoTo Wait4S
                     System.Buffer.BlockCopy(buffer, offset, OutputDataBuffer, index4OutputDataBuffer, count)
                     index4OutputDataBuffer = index4OutputDataBuffer + count
                 End SyncLock
@@ -647,6 +656,7 @@ Read1:
                 Loop
                 If WriteBufferSize - index4OutputDataBuffer < count Then Throw errWrite
                 SyncLock TxdBlock
+                    If CountTransmitting4S > 0 Then GoTo Wait4S
                     System.Buffer.BlockCopy(buffer, offset, OutputDataBuffer, index4OutputDataBuffer, count)
                     index4OutputDataBuffer = index4OutputDataBuffer + count
                 End SyncLock

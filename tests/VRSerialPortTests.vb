@@ -172,6 +172,14 @@ Public Class VRSerialPortTests
         WaitFor(Function() first.BytesToRead = 2 AndAlso second.BytesToRead = 2)
         Assert.Equal("hi", first.ReadExisting())
         Assert.Equal("hi", second.ReadExisting())
+        ' Output written quickly, one byte at a time, reaches each C side whole and does not stall.
+        Dim burst = Tasks.Task.Run(Sub()
+                                       For i = 1 To 2000
+                                           server.Write("x")
+                                       Next
+                                   End Sub)
+        Assert.True(burst.Wait(20000))
+        WaitFor(Function() first.BytesToRead = 2000 AndAlso second.BytesToRead = 2000)
         Dim lone = Peer("S", "VCOM107")
         Assert.Throws(Of TimeoutException)(Sub() lone.Write("x"))
     End Sub
