@@ -34,6 +34,9 @@ Friend Class ByteReadStream
                 End If
                 If CountRead > 0 Then
                     If Not Cancel Then
+                        ' Waits until the reads have made room in the input buffer.
+                        Do Until InputDataBuffer.Length - index4InputDataBuffer >= CountRead
+                        Loop
                         SyncLock (RxdBlock)
                             Buffer.BlockCopy(BufferRead, 0, InputDataBuffer, index4InputDataBuffer, CountRead)
                             index4InputDataBuffer += CountRead
@@ -53,6 +56,9 @@ Friend Class ByteReadStream
                 End If
                 If CountRead > 0 Then
                     If Not Cancel Then
+                        ' Waits until the reads have made room in the input buffer.
+                        Do Until InputDataBuffer.Length - index4InputDataBuffer >= CountRead
+                        Loop
                         SyncLock (RxdBlock)
                             Buffer.BlockCopy(BufferRead, 0, InputDataBuffer, index4InputDataBuffer, CountRead)
                             index4InputDataBuffer += CountRead

@@ -608,6 +608,14 @@ Read1:
         Dim errWrite As New TimeoutException
         Dim starttime As Long
         Dim i As Integer = Me.WriteTimeout
+        ' With no time limit, more than WriteBufferSize goes in parts of WriteBufferSize, since the
+        ' wait for free space to cover count would never end.
+        If i = SerialPort.InfiniteTimeout AndAlso count > WriteBufferSize Then
+            For j As Integer = offset To offset + count - 1 Step WriteBufferSize
+                Me.Write(buffer, j, Math.Min(WriteBufferSize, offset + count - j))
+            Next
+            Exit Sub
+        End If
         ' The C side waits until free space covers count, then appends. Example: WriteBufferSize
         ' 2048 with 2000 buffered and count 100 waits until at most 1948 are buffered.
         If mSide = "C" Then

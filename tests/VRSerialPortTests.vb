@@ -109,6 +109,22 @@ Public Class VRSerialPortTests
     End Sub
 
     <Fact>
+    Public Sub AWriteLargerThanTheBuffersArrivesWhole()
+        Dim server = Peer("S", "VCOM112")
+        Dim client = Peer("C", "VCOM112")
+        For Each ends In {({client, server}), ({server, client})}
+            ' With no time limit, 6000 bytes pass the 2048-byte output buffer, and the 4096-byte
+            ' input buffer takes the rest as it is read.
+            Assert.True(Tasks.Task.Run(Sub() ends(0).Write(New Byte(5999) {}, 0, 6000)).Wait(10000))
+            Dim received = 0
+            WaitFor(Function()
+                        If ends(1).BytesToRead > 0 Then received += ends(1).ReadExisting().Length
+                        Return received = 6000
+                    End Function)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub DataReceivedIsRaisedOnceThresholdBytesAreHeld()
         Dim client As New VRSerialPort With {.Side = "C", .PortName = "VCOM104", .ReceivedBytesThreshold = 3}
         Dim raised As Integer
