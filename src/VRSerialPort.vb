@@ -371,8 +371,7 @@ Exit1:
 
         'reads a number of characters from the input buffer and writes those bytes into a character array at the spcified offset
         If mISOpen = False Then Throw New InvalidOperationException
-        ' count limits the bytes taken. For ASCII data each byte is one character, so readcount is
-        ' also the character count.
+        ' count limits the bytes taken; the characters they decode to are returned and counted.
         Dim bytes(count - 1) As Byte
         Dim chars(count - 1) As Char
         Dim readcount As Integer
@@ -380,11 +379,11 @@ Exit1:
         If readcount = 0 Then
             Return 0
         End If
-        chars = System.Text.Encoding.UTF8.GetChars(bytes)
-        For i As Integer = 0 To readcount - 1
+        chars = System.Text.Encoding.UTF8.GetChars(bytes, 0, readcount)
+        For i As Integer = 0 To chars.Length - 1
             Buffer(i + offset) = chars(i)
         Next
-        Return readcount
+        Return chars.Length
     End Function
 
     <Description("Synchronously read one byte from the virtual serial port input buffer")> _
@@ -507,6 +506,9 @@ Read1:
                     ln = ""
                 Else
                     ln = ln.Substring(0, startpos - 1)
+                    ' From here startpos is the byte position of CR, which differs once ln holds a
+                    ' character of more than one byte.
+                    startpos = System.Text.Encoding.UTF8.GetByteCount(ln) + 1
                     ' When CR is the last buffered byte, the whole buffer is consumed.
                     If index4InputDataBuffer > startpos Then
                         'Filtering 10 when 13 followed by 10
@@ -581,6 +583,9 @@ Read1:
                     ln = ""
                 Else
                     ln = ln.Substring(0, startpos - 1)
+                    ' From here startpos - 1 + value.Length is the byte count of ln and value, which
+                    ' differs from their length once they hold a character of more than one byte.
+                    startpos = System.Text.Encoding.UTF8.GetByteCount(ln & value) - value.Length + 1
                     ' Size of RxdBuffer must be at least the string length searching for
                     If index4InputDataBuffer > startpos - 1 + value.Length Then
                         For i = startpos - 1 + value.Length To index4InputDataBuffer - 1

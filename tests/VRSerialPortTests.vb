@@ -81,19 +81,20 @@ Public Class VRSerialPortTests
         Dim server = Peer("S", "VCOM103")
         WaitFor(Function() server.BytesToRead = 4)
         Assert.Equal(0, client.BytesToWrite)
-        server.Write("ABCDEé" & "x" & vbCrLf & "y" & vbCr & "z;w")
-        WaitFor(Function() client.BytesToRead = 15)
+        ' "é" is two bytes, and each read takes whole characters' bytes around it.
+        server.Write("ABCéEéxé" & vbCrLf & "y" & vbCr & "ézé;w")
+        WaitFor(Function() client.BytesToRead = 22)
         Dim bytes(2) As Byte
         Assert.Equal(2, client.Read(bytes, 1, 2))
         Assert.Equal(New Byte() {0, 65, 66}, bytes)
-        Dim chars(1) As Char
-        Assert.Equal(2, client.Read(chars, 0, 2))
-        Assert.Equal("CD", New String(chars))
+        Dim chars(2) As Char
+        Assert.Equal(2, client.Read(chars, 0, 3))
+        Assert.Equal("Cé", New String(chars, 0, 2))
         Assert.Equal(AscW("E"c), client.ReadByte())
         Assert.Equal(AscW("é"c), client.ReadChar())
-        Assert.Equal("x", client.ReadLine())
+        Assert.Equal("xé", client.ReadLine())
         Assert.Equal("y", client.ReadLine())
-        Assert.Equal("z", client.ReadTo(";"))
+        Assert.Equal("éz", client.ReadTo("é;"))
         Assert.Equal(1, client.BytesToRead)
         Assert.Equal("w", client.ReadExisting())
         client.ReadTimeout = 50
