@@ -31,6 +31,9 @@ Friend Class ByteReadStream
                     End Try
                     ' A read of 0 bytes is the end of the stream: the peer has gone.
                     If CountRead = 0 Then Return
+                Else
+                    ' So is a pipe no longer connected, before the last read is added again.
+                    Return
                 End If
                 If CountRead > 0 Then
                     If Not Cancel Then
@@ -53,6 +56,8 @@ Friend Class ByteReadStream
                 If CTIOStreamServer.IsConnected Then
                     CountRead = iostream.Read(BufferRead, 0, 2048)
                     If CountRead = 0 Then Return
+                Else
+                    Return
                 End If
                 If CountRead > 0 Then
                     If Not Cancel Then
