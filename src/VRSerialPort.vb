@@ -853,31 +853,31 @@ ServerCommu:
         Dim rtnValue As Boolean = False
 
         ' With the IP option, Dns.GetHostEntry turns the address into the host name used as pipe
-        ' server.
-        If mServerUseIPAddress = False Then
-            If Trim(mServerHostName) = "" Then
-                ' The client writes into RXD and reads from TXD, mirroring the server.
-                pipeClientRxd = New NamedPipeClientStream(".", mPortName & "RXD", PipeDirection.Out, PipeOptions.None, TokenImpersonationLevel.Impersonation)
-                pipeClientTxd = New NamedPipeClientStream(".", mPortName & "TXD", PipeDirection.In, PipeOptions.None, TokenImpersonationLevel.Impersonation)
-            Else
-                pipeClientRxd = New NamedPipeClientStream(Trim(mServerHostName), mPortName & "RXD", PipeDirection.Out, PipeOptions.None, TokenImpersonationLevel.Impersonation)
-                pipeClientTxd = New NamedPipeClientStream(Trim(mServerHostName), mPortName & "TXD", PipeDirection.In, PipeOptions.None, TokenImpersonationLevel.Impersonation)
-            End If
-        Else
-            'determine if the server that corresponds to the specified hostname
-            Dim hostname As String = Dns.GetHostEntry(mServerIPAddress).HostName
-            pipeClientRxd = New NamedPipeClientStream(Dns.GetHostEntry(mServerIPAddress).HostName, mPortName & "RXD", PipeDirection.Out, PipeOptions.None, TokenImpersonationLevel.Impersonation)
-            pipeClientTxd = New NamedPipeClientStream(Dns.GetHostEntry(mServerIPAddress).HostName, mPortName & "TXD", PipeDirection.In, PipeOptions.None, TokenImpersonationLevel.Impersonation)
-        End If
+        ' server. A host that cannot be found or reached fails as a Connect does below.
         Try
+            If mServerUseIPAddress = False Then
+                If Trim(mServerHostName) = "" Then
+                    ' The client writes into RXD and reads from TXD, mirroring the server.
+                    pipeClientRxd = New NamedPipeClientStream(".", mPortName & "RXD", PipeDirection.Out, PipeOptions.None, TokenImpersonationLevel.Impersonation)
+                    pipeClientTxd = New NamedPipeClientStream(".", mPortName & "TXD", PipeDirection.In, PipeOptions.None, TokenImpersonationLevel.Impersonation)
+                Else
+                    pipeClientRxd = New NamedPipeClientStream(Trim(mServerHostName), mPortName & "RXD", PipeDirection.Out, PipeOptions.None, TokenImpersonationLevel.Impersonation)
+                    pipeClientTxd = New NamedPipeClientStream(Trim(mServerHostName), mPortName & "TXD", PipeDirection.In, PipeOptions.None, TokenImpersonationLevel.Impersonation)
+                End If
+            Else
+                'determine if the server that corresponds to the specified hostname
+                Dim hostname As String = Dns.GetHostEntry(mServerIPAddress).HostName
+                pipeClientRxd = New NamedPipeClientStream(Dns.GetHostEntry(mServerIPAddress).HostName, mPortName & "RXD", PipeDirection.Out, PipeOptions.None, TokenImpersonationLevel.Impersonation)
+                pipeClientTxd = New NamedPipeClientStream(Dns.GetHostEntry(mServerIPAddress).HostName, mPortName & "TXD", PipeDirection.In, PipeOptions.None, TokenImpersonationLevel.Impersonation)
+            End If
             ' Each Connect waits up to 3000 ms. On failure both pipes are closed, the port is
             ' marked closed, a message box is shown from this background thread, and the thread
             ' ends.
             pipeClientRxd.Connect(3000)
             pipeClientTxd.Connect(3000)
         Catch ex As Exception
-            pipeClientRxd.Close()
-            pipeClientTxd.Close()
+            pipeClientRxd?.Close()
+            pipeClientTxd?.Close()
             pipeClientRxd = Nothing
             pipeClientTxd = Nothing
             mISOpen = False
