@@ -832,6 +832,8 @@ ServerCommu:
             mISOpen = False
             index4InputDataBuffer = 0
             index4OutputDataBuffer = 0
+            ' As in Close: a count left by clients that went mid-output would hold Write for ever.
+            CountTransmitting4S = 0
         End If
         pipeTxd.Disconnect()
         pipeRxd.Disconnect()
