@@ -69,6 +69,14 @@ Public Class VRSerialPortTests
             ends(0).WriteLine("f")
             WaitFor(Function() ends(1).BytesToRead = 9)
             Assert.Equal("ABdeéf" & vbCrLf, ends(1).ReadExisting())
+            ' With no time limit, 6000 bytes pass the 2048-byte output buffer, and the 4096-byte
+            ' input buffer takes the rest as it is read.
+            Assert.True(Tasks.Task.Run(Sub() ends(0).Write(New Byte(5999) {}, 0, 6000)).Wait(10000))
+            Dim received = 0
+            WaitFor(Function()
+                        If ends(1).BytesToRead > 0 Then received += ends(1).ReadExisting().Length
+                        Return received = 6000
+                    End Function)
         Next
     End Sub
 
@@ -107,22 +115,6 @@ Public Class VRSerialPortTests
         client.Close()
         Assert.Throws(Of InvalidOperationException)(Function() client.ReadExisting())
         Assert.Throws(Of InvalidOperationException)(Sub() client.Write("x"))
-    End Sub
-
-    <Fact>
-    Public Sub AWriteLargerThanTheBuffersArrivesWhole()
-        Dim server = Peer("S", "VCOM112")
-        Dim client = Peer("C", "VCOM112")
-        For Each ends In {({client, server}), ({server, client})}
-            ' With no time limit, 6000 bytes pass the 2048-byte output buffer, and the 4096-byte
-            ' input buffer takes the rest as it is read.
-            Assert.True(Tasks.Task.Run(Sub() ends(0).Write(New Byte(5999) {}, 0, 6000)).Wait(10000))
-            Dim received = 0
-            WaitFor(Function()
-                        If ends(1).BytesToRead > 0 Then received += ends(1).ReadExisting().Length
-                        Return received = 6000
-                    End Function)
-        Next
     End Sub
 
     <Fact>
