@@ -230,7 +230,7 @@ Public Class VRSerialPort
         Set(value As Integer)
             Dim argRangeException As New ArgumentOutOfRangeException
             ' The threshold must be at least 1.
-            If CInt(value) <= 0 Then
+            If value <= 0 Then
                 Throw argRangeException
             End If
             mReceivedBytesThreshold = value
@@ -336,7 +336,7 @@ Public Class VRSerialPort
 
         'Read a number of bytes from the input buffer and writes those bytes into a byte array at the spcified offset
         If mISOpen = False Then Throw New InvalidOperationException
-        Dim i As Integer, j As Integer
+        Dim i As Integer
         ' This never waits: an empty buffer returns 0. Example: with 10 bytes buffered and count
         ' 4, bytes 0-3 are copied, bytes 4-9 move to 0-5, and 6 remain.
         SyncLock RxdBlock
@@ -373,7 +373,7 @@ Exit1:
         If mISOpen = False Then Throw New InvalidOperationException
         ' count limits the bytes taken; the characters they decode to are returned and counted.
         Dim bytes(count - 1) As Byte
-        Dim chars(count - 1) As Char
+        Dim chars() As Char
         Dim readcount As Integer
         readcount = Me.Read(bytes, 0, count)
         If readcount = 0 Then
@@ -612,10 +612,9 @@ Read1:
         If mISOpen = False Then Throw New InvalidOperationException
         Dim errWrite As New TimeoutException
         Dim starttime As Long
-        Dim i As Integer = Me.WriteTimeout
         ' With no time limit, more than WriteBufferSize goes in parts of WriteBufferSize, since the
         ' wait for free space to cover count would never end.
-        If i = SerialPort.InfiniteTimeout AndAlso count > WriteBufferSize Then
+        If WriteTimeout = SerialPort.InfiniteTimeout AndAlso count > WriteBufferSize Then
             For j As Integer = offset To offset + count - 1 Step WriteBufferSize
                 Me.Write(buffer, j, Math.Min(WriteBufferSize, offset + count - j))
             Next
@@ -624,7 +623,7 @@ Read1:
         ' The C side waits until free space covers count, then appends. Example: WriteBufferSize
         ' 2048 with 2000 buffered and count 100 waits until at most 1948 are buffered.
         If mSide = "C" Then
-            If i = System.IO.Ports.SerialPort.InfiniteTimeout Then
+            If WriteTimeout = System.IO.Ports.SerialPort.InfiniteTimeout Then
                 Do
                 Loop Until (WriteBufferSize - index4OutputDataBuffer >= count)
                 SyncLock TxdBlock
@@ -649,7 +648,7 @@ Read1:
             ' Output is added only while no writer thread has sent the current output: a thread that
             ' has sent it would miss what is added.
 Wait4S:
-            If i = SerialPort.InfiniteTimeout Then
+            If WriteTimeout = SerialPort.InfiniteTimeout Then
                 ' On the S side this wait for CountTransmitting4S to reach zero has no time limit,
                 ' even when WriteTimeout is finite.
                 Do Until CountTransmitting4S <= 0
@@ -787,7 +786,6 @@ Create1:
         'create a new instance of the SerialDataReceivedEventArgs
         DataRcvdEventArgs = constructorInfoObj.Invoke(New Object() {SerialData.Eof})
 
-ServerCommu:
         Dim rtnValue As Boolean
 
         Do
@@ -869,8 +867,8 @@ ServerCommu:
             Else
                 'determine if the server that corresponds to the specified hostname
                 Dim hostname As String = Dns.GetHostEntry(mServerIPAddress).HostName
-                pipeClientRxd = New NamedPipeClientStream(Dns.GetHostEntry(mServerIPAddress).HostName, mPortName & "RXD", PipeDirection.Out, PipeOptions.None, TokenImpersonationLevel.Impersonation)
-                pipeClientTxd = New NamedPipeClientStream(Dns.GetHostEntry(mServerIPAddress).HostName, mPortName & "TXD", PipeDirection.In, PipeOptions.None, TokenImpersonationLevel.Impersonation)
+                pipeClientRxd = New NamedPipeClientStream(hostname, mPortName & "RXD", PipeDirection.Out, PipeOptions.None, TokenImpersonationLevel.Impersonation)
+                pipeClientTxd = New NamedPipeClientStream(hostname, mPortName & "TXD", PipeDirection.In, PipeOptions.None, TokenImpersonationLevel.Impersonation)
             End If
             ' Each Connect waits up to 3000 ms. On failure both pipes are closed, the port is
             ' marked closed, a message box is shown from this background thread, and the thread
