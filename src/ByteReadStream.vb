@@ -25,7 +25,7 @@ Friend Class ByteReadStream
             While True
                 If CTIOStreamClient.IsConnected Then
                     Try
-                        CountRead = iostream.Read(BufferRead, 0, 2048)
+                        CountRead = iostream.Read(BufferRead, 0, BufferRead.Length)
                     Catch ex As Exception
                         Return
                     End Try
@@ -54,7 +54,7 @@ Friend Class ByteReadStream
         If Not CTIOStreamServer Is Nothing Then
             While True
                 If CTIOStreamServer.IsConnected Then
-                    CountRead = iostream.Read(BufferRead, 0, 2048)
+                    CountRead = iostream.Read(BufferRead, 0, BufferRead.Length)
                     If CountRead = 0 Then Return
                 Else
                     Return
