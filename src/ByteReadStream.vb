@@ -13,17 +13,17 @@ Friend Class ByteReadStream
     Public Sub startRead()
         Dim CountRead As Integer
         Dim BufferRead(2047) As Byte
-        Dim CTIOStreamClient As NamedPipeClientStream
+        Dim pipeClient As NamedPipeClientStream
         If TypeOf (iostream) Is NamedPipeClientStream Then
-            CTIOStreamClient = CType(iostream, NamedPipeClientStream)
+            pipeClient = CType(iostream, NamedPipeClientStream)
         End If
-        Dim CTIOStreamServer As NamedPipeServerStream
+        Dim pipeServer As NamedPipeServerStream
         If TypeOf (iostream) Is NamedPipeServerStream Then
-            CTIOStreamServer = CType(iostream, NamedPipeServerStream)
+            pipeServer = CType(iostream, NamedPipeServerStream)
         End If
-        If Not CTIOStreamClient Is Nothing Then
+        If Not pipeClient Is Nothing Then
             While True
-                If CTIOStreamClient.IsConnected Then
+                If pipeClient.IsConnected Then
                     Try
                         CountRead = iostream.Read(BufferRead, 0, BufferRead.Length)
                     Catch ex As Exception
@@ -51,9 +51,9 @@ Friend Class ByteReadStream
                 End If
             End While
         End If
-        If Not CTIOStreamServer Is Nothing Then
+        If Not pipeServer Is Nothing Then
             While True
-                If CTIOStreamServer.IsConnected Then
+                If pipeServer.IsConnected Then
                     CountRead = iostream.Read(BufferRead, 0, BufferRead.Length)
                     If CountRead = 0 Then Return
                 Else

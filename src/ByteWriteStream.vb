@@ -14,13 +14,13 @@ Friend Class ByteWriteStream
         Sent = False
     End Sub
     Public Sub startWrite()
-        Dim CTIOStreamClient As NamedPipeClientStream
+        Dim pipeClient As NamedPipeClientStream
         If TypeOf (iostream) Is NamedPipeClientStream Then
-            CTIOStreamClient = CType(iostream, NamedPipeClientStream)
+            pipeClient = CType(iostream, NamedPipeClientStream)
         End If
-        Dim CTIOStreamServer As NamedPipeServerStream
+        Dim pipeServer As NamedPipeServerStream
         If TypeOf (iostream) Is NamedPipeServerStream Then
-            CTIOStreamServer = CType(iostream, NamedPipeServerStream)
+            pipeServer = CType(iostream, NamedPipeServerStream)
         End If
         While True
             If Not Server Then
@@ -28,7 +28,7 @@ Friend Class ByteWriteStream
                     SyncLock (TxdBlock)
                         If index4OutputDataBuffer <> 0 Then
                             If Not Cancel Then
-                                If CTIOStreamClient.IsConnected Then
+                                If pipeClient.IsConnected Then
                                     iostream.Write(OutputDataBuffer, 0, index4OutputDataBuffer)
                                     iostream.Flush()
                                 End If
@@ -43,7 +43,7 @@ Friend Class ByteWriteStream
                         If index4OutputDataBuffer <> 0 Then
                             If Not Sent OrElse SentRound <> RoundTransmitting4S Then
                                 If Not Cancel Then
-                                    If CTIOStreamServer.IsConnected Then
+                                    If pipeServer.IsConnected Then
                                         iostream.Write(OutputDataBuffer, 0, index4OutputDataBuffer)
                                         iostream.Flush()
                                     End If

@@ -786,7 +786,7 @@ Create1:
         'create a new instance of the SerialDataReceivedEventArgs
         DataRcvdEventArgs = constructorInfoObj.Invoke(New Object() {SerialData.Eof})
 
-        Dim rtnValue As Boolean
+        Dim connected As Boolean
 
         Do
             ' A 1 ms pause paces the polling, which sets the minimum delay for events and
@@ -803,8 +803,8 @@ Create1:
             If ByteReadStream4Server.RaiseDataReceived Then DataRcvdEventArgs = constructorInfoObj.Invoke(New Object() {SerialData.Eof}) : ByteReadStream4Server.RaiseDataReceived = False : RaiseEvent DataReceived(Me, DataRcvdEventArgs)
 
             ' Losing either pipe, or the reader reaching the end of its stream, ends this session.
-            rtnValue = pipeTxd.IsConnected AndAlso pipeRxd.IsConnected AndAlso readThread.IsAlive  'reutrn false if they are disconnected by client.
-            If Not rtnValue Then
+            connected = pipeTxd.IsConnected AndAlso pipeRxd.IsConnected AndAlso readThread.IsAlive  'false if they are disconnected by client.
+            If Not connected Then
                 Interlocked.Decrement(qtyServerThreadConnected)
                 Try
                     ' Exceptions from aborting the workers are ignored.
@@ -850,7 +850,7 @@ Create1:
         Dim writeThread As Threading.Thread
         Dim DataRcvdEventArgs As SerialDataReceivedEventArgs
         Dim constructorInfoObj As System.Reflection.ConstructorInfo
-        Dim rtnValue As Boolean = False
+        Dim connected As Boolean = False
 
         ' With the IP option, Dns.GetHostEntry turns the address into the host name used as pipe
         ' server. A host that cannot be found or reached fails as a Connect does below.
@@ -910,8 +910,8 @@ Create1:
             End If
             If ByteReadStream4Client.RaiseDataReceived Then DataRcvdEventArgs = constructorInfoObj.Invoke(New Object() {SerialData.Eof}) : ByteReadStream4Client.RaiseDataReceived = False : RaiseEvent DataReceived(Me, DataRcvdEventArgs)
 
-            rtnValue = pipeClientTxd.IsConnected AndAlso pipeClientRxd.IsConnected AndAlso readThread.IsAlive  'reutrn false if they are disconnected by server.
-            If Not rtnValue Then
+            connected = pipeClientTxd.IsConnected AndAlso pipeClientRxd.IsConnected AndAlso readThread.IsAlive  'false if they are disconnected by server.
+            If Not connected Then
                 Try
                     readThread.Abort()
                 Catch ex As Exception
