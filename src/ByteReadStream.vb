@@ -32,7 +32,7 @@ Friend Class ByteReadStream
                     ' A read of 0 bytes is the end of the stream: the peer has gone.
                     If CountRead = 0 Then Return
                 Else
-                    ' So is a pipe no longer connected, before the last read is added again.
+                    ' So is a pipe no longer connected; going on would add the last read again.
                     Return
                 End If
                 If CountRead > 0 Then

@@ -132,6 +132,7 @@ Public Class VRSerialPortTests
         Assert.Equal(0, raised)
         server.Write("c")
         WaitFor(Function() raised = 1)
+        ' The threshold is held for the whole domain, so later tests get the default back.
         client.ReceivedBytesThreshold = 1
     End Sub
 
